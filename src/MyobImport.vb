@@ -3,6 +3,7 @@ Imports System.Linq
 Imports VelriRen.MyobLiveIntegration.MYOBLive
 Imports VelriRen.MyobLiveIntegration.MYOBLive.Entities
 Imports VelriRen.MyobLiveIntegration.CW.Entities
+Imports Invoice = VelriRen.MyobLiveIntegration.CW.Entities.Invoice
 
 Imports MYOB.AccountRight.SDK
 Imports MYOB.AccountRight.SDK.Contracts
