@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Base of the PSA document, line, customer and vendor rows: the validation state that the
-''' validators set and MainHandler reads. ErrorMessage holds entries "CODE::name::text" joined by "~~".
+''' validators set and MainHandler reads. ErrorMessage holds entries "CODE::name::text", each
+''' ending in "~~", so that messages can be appended to one another.
 ''' </summary>
 Public MustInherit Class PSARow
     Inherits DataRow
@@ -31,11 +32,7 @@ Public MustInherit Class PSARow
     Public Sub AddError(code As String, name As String, text As String)
         IsValid = False
         Dim entry = String.Join("::", code, If(String.IsNullOrEmpty(name), "-", name), text)
-        If String.IsNullOrEmpty(ErrorMessage) Then
-            ErrorMessage = entry
-        ElseIf Not ErrorMessage.Split({"~~"}, StringSplitOptions.None).Contains(entry) Then
-            ErrorMessage &= "~~" & entry
-        End If
+        If Not If(ErrorMessage, "").Split({"~~"}, StringSplitOptions.None).Contains(entry) Then ErrorMessage &= entry & "~~"
     End Sub
 
     ''' <summary>The column's value, or the type's default when it is empty (DBNull).</summary>

@@ -1002,13 +1002,13 @@ Public Class Helper
             oConfiguration.LibraryServerPort = RetrieveElement(node, "LibraryServerPort", False)
             oConfiguration.AccountRightLiveCompanyFileId = RetrieveElement(node, "AccountRightLiveCompanyFileId", False)
 
-            ' CBool and CInt return False and 0 for a missing key. The token fields are read only
-            ' when UsingCloud is True.
-            oConfiguration.UsingCloud = CBool(RetrieveElement(node, "UsingCloud", False))
+            ' Convert.ToBoolean and CInt return False and 0 for a missing key. The token fields are
+            ' read only when UsingCloud is True.
+            oConfiguration.UsingCloud = Convert.ToBoolean(RetrieveElement(node, "UsingCloud", False))
             If (oConfiguration.UsingCloud) Then
                 oConfiguration.CloudAccessToken = RetrieveElement(node, "CloudAccessToken", False)
                 oConfiguration.CloudTokenExpiresIn = CInt(RetrieveElement(node, "CloudTokenExpiresIn", False))
-                oConfiguration.CloudTokenHasExpired = CBool(RetrieveElement(node, "CloudTokenHasExpired", False))
+                oConfiguration.CloudTokenHasExpired = Convert.ToBoolean(RetrieveElement(node, "CloudTokenHasExpired", False))
                 oConfiguration.CloudTokenReceivedTime = RetrieveElement(node, "CloudTokenReceivedTime", False)
                 oConfiguration.CloudRefreshToken = RetrieveElement(node, "CloudRefreshToken", False)
                 oConfiguration.CloudTokenScope = RetrieveElement(node, "CloudTokenScope", False)

@@ -57,7 +57,7 @@ Public Class ValidatorTests
             Return
         End If
         Assert.False(row.IsValid)
-        Dim entries = row.ErrorMessage.Split({"~~"}, StringSplitOptions.None).Select(Function(e) e.Split({"::"}, StringSplitOptions.None)).ToList()
+        Dim entries = row.ErrorMessage.Split({"~~"}, StringSplitOptions.RemoveEmptyEntries).Select(Function(e) e.Split({"::"}, StringSplitOptions.None)).ToList()
         Assert.All(entries, Sub(p)
                                 Assert.Equal(3, p.Length)
                                 Assert.Equal("Acme", p(1))
