@@ -103,6 +103,41 @@ Public Class MyobNetRepository
         Return New V2.GeneralLedger.TaxCodeLink With {.UID = taxCode.UID, .URI = taxCode.URI, .Code = taxCode.Code}
     End Function
 
+    ''' <summary>A link to the job with this number, or Nothing when there is none.</summary>
+    Public Function GetJobLink(number As String) As V2.GeneralLedger.JobLink
+        Dim job = Find(Of V2.GeneralLedger.Job)(Eq("Number", number)).FirstOrDefault()
+        If job Is Nothing Then Return Nothing
+        Return New V2.GeneralLedger.JobLink With {.UID = job.UID, .URI = job.URI, .Number = job.Number, .Name = job.Name}
+    End Function
+
+    ''' <summary>A link to the item card with this number, or Nothing when there is none.</summary>
+    Public Function GetItemLink(number As String) As V2.Inventory.ItemLink
+        Dim item = GetItem(number)
+        If item Is Nothing Then Return Nothing
+        Return New V2.Inventory.ItemLink With {.UID = item.UID, .URI = item.URI, .Number = item.Number, .Name = item.Name}
+    End Function
+
+    ''' <summary>The customer, supplier or employee card (T) with this display id, or Nothing.</summary>
+    Public Function GetCard(Of T As V2.Contact.Contact)(displayId As String) As T
+        Return Find(Of T)(Eq("DisplayID", displayId)).FirstOrDefault()
+    End Function
+
+    ''' <summary>A link to the customer card with this display id, or Nothing when there is none.</summary>
+    Public Function GetCustomerLink(displayId As String) As V2.Contact.CustomerLink
+        Return CardLink(Of V2.Contact.CustomerLink)(GetCard(Of V2.Contact.Customer)(displayId))
+    End Function
+
+    ''' <summary>A link to the supplier card, or else the employee card (expenses may go to one), with this display id; Nothing when neither exists.</summary>
+    Public Function GetSupplierLink(displayId As String) As V2.Contact.SupplierLink
+        Return CardLink(Of V2.Contact.SupplierLink)(If(CType(GetCard(Of V2.Contact.Supplier)(displayId), V2.Contact.Contact), GetCard(Of V2.Contact.Employee)(displayId)))
+    End Function
+
+    Private Shared Function CardLink(Of T As {V2.Contact.CardLink, New})(card As V2.Contact.Contact) As T
+        If card Is Nothing Then Return Nothing
+        Return New T With {.UID = card.UID, .URI = card.URI, .DisplayID = card.DisplayID,
+            .Name = If(card.IsIndividual, (card.FirstName & " " & card.LastName).Trim(), card.CompanyName)}
+    End Function
+
 #End Region
 
 #Region "Sales read back"

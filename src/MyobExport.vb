@@ -1064,6 +1064,306 @@ Public Class MyobExport
 
 #End Region
 
+#Region "Methods - Prepare export"
+
+    ' MYOB's lengths of the mapped text fields that a mapping may mark Truncate. Identifiers are never
+    ' cut here: the PSA load already cuts numbers and card ids as the profile says.
+    Private Shared ReadOnly MyobFieldLengths As New Dictionary(Of String, Integer) From {{"CompanyName", 50}, {"Description", 255}}
+
+    ''' <summary>
+    ''' Queues the valid invoices that are not excluded: each one's customer card, its item cards (item
+    ''' sales), then the sale as a quote, order or invoice, as the status says.
+    ''' </summary>
+    Private Sub PrepareInvoices(ByVal oBatch As CW.Batch, ByVal oExclusions As ExportExclusions, ByVal oExportOption As Enums.InvoiceExportOptions, _
+                                ByVal oStatus As Helper.MyobSaleStatus, ByVal oMyobExportQueue As MyobExportQueue, ByVal oMyobRepository As MyobNetRepository)
+        ' Without a known status there is nothing to export the invoices as.
+        If oStatus = Helper.MyobSaleStatus.Null Then Return
+
+        Dim oDataset As PSAInvoice = oBatch.InvoiceDataset
+        Dim bItems As Boolean = (oExportOption = Enums.InvoiceExportOptions.ItemSales)
+        Dim oDatasource As MappingDatasource = Helper.FindMappingDatasource(If(bItems, Enums.DatasourceNameEnum.ItemSalesFromInvoices, Enums.DatasourceNameEnum.ServiceSalesFromInvoices), _
+                                                                           Helper.GetMyobMapping("Sale").MappingDatasourceList)
+
+        For Each oHead As TransactionRow In oDataset.Transaction
+            If Not oHead.IsValid OrElse oExclusions.InvoiceNumbers.Contains(oHead.DocumentNumber) Then Continue For
+
+            For Each oCustomerRow As CustomerRow In oDataset.Customer.Where(Function(x) x.IsValid AndAlso x.CustomerID = oHead.CustomerID)
+                QueueCard(Of Customer)(oCustomerRow, Enums.DatasourceNameEnum.Customer, String.Empty, _Configuration.IsAddMYOBCustomerCards, _
+                                       _Configuration.IsUpdatedMYOBCustomerCards, oMyobExportQueue, oMyobRepository)
+            Next
+
+            Dim sNumber As String = Nothing
+            Dim oValues As Dictionary(Of String, Object) = Nothing
+            Dim oItemLines As New List(Of ItemInvoiceLine)
+            Dim oServiceLines As New List(Of ServiceInvoiceLine)
+            For Each oRow As TransactionDetailRow In oHead.GetChildRows("Transaction_TransactionDetail")
+                oValues = ReadMappedValues(oRow, oDatasource, oMyobRepository, sNumber)
+                If bItems Then
+                    oItemLines.Add(New ItemInvoiceLine With {.Type = InvoiceLineType.Transaction, .Description = MappedValue(oValues, "Description"), _
+                        .ShipQuantity = MappedValue(oValues, "ShipQuantity"), .UnitPrice = MappedValue(oValues, "UnitPrice"), .Total = MappedValue(oValues, "Total"), _
+                        .Job = GetJobLink(oValues, oMyobRepository), .TaxCode = GetLineTaxCodeLink(oValues, oRow, oMyobRepository), _
+                        .Item = QueueItem(BuildItemRecordForMYOBLive(oRow, oMyobExportQueue, oMyobRepository), oRow.ItemNumber, oMyobExportQueue, oMyobRepository)})
+                Else
+                    oServiceLines.Add(New ServiceInvoiceLine With {.Type = InvoiceLineType.Transaction, .Description = MappedValue(oValues, "Description"), _
+                        .Total = MappedValue(oValues, "Total"), .Account = MappedValue(oValues, "Account"), _
+                        .Job = GetJobLink(oValues, oMyobRepository), .TaxCode = GetLineTaxCodeLink(oValues, oRow, oMyobRepository)})
+                End If
+            Next
+            If IsNothing(oValues) Then Continue For
+
+            Dim oInvoice As Version2.Sale.Invoice
+            If bItems Then
+                oInvoice = New ItemInvoice With {.Lines = oItemLines.ToArray()}
+            Else
+                oInvoice = New ServiceInvoice With {.Lines = oServiceLines.ToArray()}
+            End If
+            oInvoice.Number = sNumber
+            oInvoice.Date = MappedValue(oValues, "Date")
+            Dim sCustomerId As String = MappedValue(oValues, "Customer")
+            ' A card queued in this export is not in MYOB yet, so its link carries the id alone.
+            oInvoice.Customer = If(oMyobRepository.GetCustomerLink(sCustomerId), New CustomerLink With {.DisplayID = sCustomerId})
+            oInvoice.IsTaxInclusive = MappedValue(oValues, "IsTaxInclusive")
+            oInvoice.FreightTaxCode = oMyobRepository.GetTaxCodeLink(_Configuration.MYOBGSTTaxCode)
+            ' Empty terms leave the customer card's terms in force.
+            oInvoice.Terms = New InvoiceTerms
+            oInvoice.InvoiceDeliveryStatus = GetMyobLiveInvoiceDeliveryStatus()
+
+            Select Case oStatus
+                Case Helper.MyobSaleStatus.Quote
+                    oMyobExportQueue.Add(sNumber, ConvertInvoiceToQuote(oInvoice), True)
+                Case Helper.MyobSaleStatus.Order
+                    oMyobExportQueue.Add(sNumber, ConvertInvoiceToOrder(oInvoice), True)
+                Case Helper.MyobSaleStatus.Invoice
+                    oMyobExportQueue.Add(sNumber, oInvoice, True)
+            End Select
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Queues the valid expenses that are not excluded as service purchases, the one expense export
+    ''' option.
+    ''' </summary>
+    Private Sub PrepareExpenses(ByVal oBatch As CW.Batch, ByVal oExclusions As ExportExclusions, ByVal oExportOption As Enums.ExpenseExportOptions, _
+                                ByVal oStatus As Helper.MyobPurchaseStatus, ByVal oMyobExportQueue As MyobExportQueue, ByVal oMyobRepository As MyobNetRepository)
+        If oStatus = Helper.MyobPurchaseStatus.Null Then Return
+
+        Dim oDataset As PSAExpense = oBatch.ExpenseDataset
+        Dim oDatasource As MappingDatasource = Helper.FindMappingDatasource(Enums.DatasourceNameEnum.ServicePurchasesFromExpenses, Helper.GetMyobMapping("Purchase").MappingDatasourceList)
+
+        For Each oHead As PSAExpense.ExpenseTransactionRow In oDataset.ExpenseTransaction
+            If oHead.IsValid AndAlso Not oExclusions.ExpenseNumbers.Contains(oHead.DocumentNumber) Then
+                QueuePurchase(oHead, oDataset.Vendor, Enums.DatasourceNameEnum.VendorFromExpenses, oDatasource, False, oStatus, _
+                              GetMyobLiveExpenseDeliveryStatus(), oMyobExportQueue, oMyobRepository)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Queues the valid purchases that are not excluded, as item or service purchases by the export
+    ''' option.
+    ''' </summary>
+    Private Sub PrepareInventory(ByVal oBatch As CW.Batch, ByVal oExclusions As ExportExclusions, ByVal oExportOption As Enums.PurchaseExportOptions, _
+                                 ByVal oStatus As Helper.MyobPurchaseStatus, ByVal oMyobExportQueue As MyobExportQueue, ByVal oMyobRepository As MyobNetRepository)
+        If oStatus = Helper.MyobPurchaseStatus.Null Then Return
+
+        Dim oDataset As PSAInventory = oBatch.InventoryDataset
+        Dim bItems As Boolean = (oExportOption = Enums.PurchaseExportOptions.ItemPurchases)
+        Dim oDatasource As MappingDatasource = Helper.FindMappingDatasource(If(bItems, Enums.DatasourceNameEnum.ItemPurchasesFromInventory, Enums.DatasourceNameEnum.ServicePurchasesFromInventory), _
+                                                                           Helper.GetMyobMapping("Purchase").MappingDatasourceList)
+
+        For Each oHead As PSAInventory.PurchaseTransactionRow In oDataset.PurchaseTransaction
+            If oHead.IsValid AndAlso Not oExclusions.PurchaseNumbers.Contains(oHead.DocumentNumber) Then
+                QueuePurchase(oHead, oDataset.Vendor, Enums.DatasourceNameEnum.Vendor, oDatasource, bItems, oStatus, _
+                              GetMyobLivePurchaseDeliveryStatus(), oMyobExportQueue, oMyobRepository)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Queues one expense or purchase: its supplier card, its item cards (item purchases), then the
+    ''' bill, or a purchase order for an order or a quote (MYOB has no purchase quotes). Freight lines
+    ''' ("PF") are in the header's Freight, so they make no bill line.
+    ''' </summary>
+    Private Sub QueuePurchase(ByVal oHead As PSASupplierDocumentRow, ByVal oVendors As DataTable, ByVal oVendorDatasource As Enums.DatasourceNameEnum, _
+                              ByVal oDatasource As MappingDatasource, ByVal bItems As Boolean, ByVal oStatus As Helper.MyobPurchaseStatus, _
+                              ByVal oDeliveryStatus As DocumentAction, ByVal oMyobExportQueue As MyobExportQueue, ByVal oMyobRepository As MyobNetRepository)
+        For Each oVendorRow As PSAVendorRow In oVendors.Rows
+            If oVendorRow.IsValid AndAlso oVendorRow.VendorID = oHead.VendorID Then
+                QueueCard(Of Supplier)(oVendorRow, oVendorDatasource, _Configuration.SupplierCardPrefix, _Configuration.IsAddMYOBSupplierCards, _
+                                       _Configuration.IsUpdateMYOBSupplierCards, oMyobExportQueue, oMyobRepository)
+            End If
+        Next
+
+        Dim sNumber As String = Nothing
+        Dim oValues As Dictionary(Of String, Object) = Nothing
+        Dim oItemLines As New List(Of ItemBillLine)
+        Dim oServiceLines As New List(Of ServiceBillLine)
+        For Each oRow As PSADetailRow In oHead.GetChildRows(oHead.Table.ChildRelations(0))
+            oValues = ReadMappedValues(oRow, oDatasource, oMyobRepository, sNumber)
+            If oRow.GLTypeID = "PF" Then Continue For
+            If bItems Then
+                Dim oItemRow As PSAInventory.PurchaseDetailRow = oRow
+                oItemLines.Add(New ItemBillLine With {.Type = BillLineType.Transaction, .Description = MappedValue(oValues, "Description"), _
+                    .BillQuantity = MappedValue(oValues, "BillQuantity"), .ReceivedQuantity = MappedValue(oValues, "ReceivedQuantity"), _
+                    .UnitPrice = MappedValue(oValues, "UnitPrice"), .Total = MappedValue(oValues, "Total"), _
+                    .Job = GetJobLink(oValues, oMyobRepository), .TaxCode = GetLineTaxCodeLink(oValues, oRow, oMyobRepository), _
+                    .Item = QueueItem(BuildItemRecordForMYOBLive(oItemRow, oMyobExportQueue, oMyobRepository), oItemRow.ItemNumber, oMyobExportQueue, oMyobRepository)})
+            Else
+                oServiceLines.Add(New ServiceBillLine With {.Type = BillLineType.Transaction, .Description = MappedValue(oValues, "Description"), _
+                    .Total = MappedValue(oValues, "Total"), .Account = MappedValue(oValues, "Account"), _
+                    .Job = GetJobLink(oValues, oMyobRepository), .TaxCode = GetLineTaxCodeLink(oValues, oRow, oMyobRepository)})
+            End If
+        Next
+        If IsNothing(oValues) Then Return
+
+        Dim oBill As Bill
+        If bItems Then
+            oBill = New ItemBill With {.Lines = oItemLines.ToArray()}
+        Else
+            oBill = New ServiceBill With {.Lines = oServiceLines.ToArray()}
+        End If
+        oBill.Number = sNumber
+        oBill.Date = MappedValue(oValues, "Date")
+        Dim sSupplierId As String = MappedValue(oValues, "Supplier")
+        oBill.Supplier = If(oMyobRepository.GetSupplierLink(sSupplierId), New SupplierLink With {.DisplayID = sSupplierId})
+        oBill.IsTaxInclusive = MappedValue(oValues, "IsTaxInclusive")
+        oBill.IsReportable = _Configuration.BillIsReportable
+        oBill.Freight = MappedValue(oValues, "Freight")
+        oBill.FreightTaxCode = oMyobRepository.GetTaxCodeLink(If(_Configuration.IsTaxableProcurementFreight, _Configuration.MYOBGSTTaxCode, _Configuration.MYOBTaxExemptCode))
+        oBill.Terms = New InvoiceTerms
+        oBill.BillDeliveryStatus = oDeliveryStatus
+
+        If oStatus = Helper.MyobPurchaseStatus.Bill Then
+            oMyobExportQueue.Add(sNumber, oBill, True)
+        Else
+            oMyobExportQueue.Add(sNumber, ConvertBillToOrder(oBill), True)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Queues a customer or supplier card once per export: a new card when MYOB has none with its id
+    ''' and adding is allowed, or the existing card, changed, when updating is allowed. The card's
+    ''' mapping is the MYOB table named as the card type; sPrefix goes before the mapped id.
+    ''' </summary>
+    Private Sub QueueCard(Of TCard As {Contact, New})(ByVal oCardRow As DataRow, ByVal oDatasourceName As Enums.DatasourceNameEnum, ByVal sPrefix As String, _
+                                                    ByVal bAdd As Boolean, ByVal bUpdate As Boolean, ByVal oMyobExportQueue As MyobExportQueue, ByVal oMyobRepository As MyobNetRepository)
+        Dim sCardId As String = Nothing
+        Dim oValues As Dictionary(Of String, Object) = ReadMappedValues(oCardRow, Helper.FindMappingDatasource(oDatasourceName, Helper.GetMyobMapping(GetType(TCard).Name).MappingDatasourceList), _
+                                                                        oMyobRepository, sCardId)
+        sCardId = sPrefix & sCardId
+
+        If oMyobExportQueue.Items.Any(Function(x) x.Key = sCardId AndAlso TypeOf x.Entity Is TCard) Then Return
+        ' An expense may go to an employee card; that card is left as it is.
+        If GetType(TCard) Is GetType(Supplier) AndAlso oMyobRepository.ExistEmployee(sCardId) Then Return
+
+        Dim oCard As TCard = oMyobRepository.GetCard(Of TCard)(sCardId)
+        If IsNothing(oCard) Then
+            If Not bAdd Then Return
+            oCard = New TCard With {.DisplayID = sCardId}
+        ElseIf Not bUpdate OrElse oCard.IsIndividual OrElse oCard.CompanyName = MappedValue(oValues, "CompanyName") Then
+            ' Only a company card's name is mapped, so an individual's card is never changed.
+            Return
+        End If
+
+        oCard.CompanyName = MappedValue(oValues, "CompanyName")
+        oMyobExportQueue.Add(sCardId, oCard, oCard.UID = Guid.Empty)
+    End Sub
+
+    ''' <summary>
+    ''' Queues the item card BuildItemRecordForMYOBLive returned (Nothing when it is queued already, or
+    ''' may not be added or updated) under the item number as that function cuts it, and returns the
+    ''' line's link to the item.
+    ''' </summary>
+    Private Function QueueItem(ByVal oItem As Version2.Inventory.Item, ByVal sItemNumber As String, ByVal oMyobExportQueue As MyobExportQueue, _
+                               ByVal oMyobRepository As MyobNetRepository) As Version2.Inventory.ItemLink
+        sItemNumber = sItemNumber.Substring(0, Math.Min(sItemNumber.Length, 30)).Trim()
+        If Not IsNothing(oItem) Then
+            oMyobExportQueue.Add(sItemNumber, oItem, oItem.UID = Guid.Empty)
+        End If
+
+        Return If(oMyobRepository.GetItemLink(sItemNumber), New Version2.Inventory.ItemLink With {.Number = sItemNumber})
+    End Function
+
+    Private Function GetJobLink(ByVal oValues As Dictionary(Of String, Object), ByVal oMyobRepository As MyobNetRepository) As Version2.GeneralLedger.JobLink
+        Dim sJobNumber As String = MappedValue(oValues, "Job")
+        Return If(String.IsNullOrEmpty(sJobNumber), Nothing, oMyobRepository.GetJobLink(sJobNumber))
+    End Function
+
+    ' The line's tax code, or else the profile's GST code for a taxed line and its exempt code otherwise.
+    Private Function GetLineTaxCodeLink(ByVal oValues As Dictionary(Of String, Object), ByVal oRow As DataRow, ByVal oMyobRepository As MyobNetRepository) As Version2.GeneralLedger.TaxCodeLink
+        Dim sTaxCode As String = MappedValue(oValues, "TaxCode")
+        If String.IsNullOrEmpty(sTaxCode) Then
+            sTaxCode = If(CDec(oRow("TaxAmount")) <> 0, _Configuration.MYOBGSTTaxCode, _Configuration.MYOBTaxExemptCode)
+        End If
+
+        Return oMyobRepository.GetTaxCodeLink(sTaxCode)
+    End Function
+
+    ''' <summary>
+    ''' Copies a sale invoice into a quote of the matching kind, as ConvertInvoiceToOrder does for
+    ''' orders.
+    ''' </summary>
+    Private Function ConvertInvoiceToQuote(ByVal _Invoice As Version2.Sale.Invoice) As Quote
+        Dim oMyobQuote As Quote
+        If TypeOf _Invoice Is ItemInvoice Then
+            oMyobQuote = New ItemQuote With {.Lines = CType(_Invoice, ItemInvoice).Lines.Select(Function(x) New ItemQuoteLine With {.Type = QuoteLineType.Transaction, _
+                .Description = x.Description, .ShipQuantity = x.ShipQuantity, .UnitPrice = x.UnitPrice, .DiscountPercent = x.DiscountPercent, .Total = x.Total, _
+                .Job = x.Job, .TaxCode = x.TaxCode, .Item = x.Item}).ToArray()}
+        Else
+            oMyobQuote = New ServiceQuote With {.Lines = CType(_Invoice, ServiceInvoice).Lines.Select(Function(x) New ServiceQuoteLine With {.Type = QuoteLineType.Transaction, _
+                .Description = x.Description, .Total = x.Total, .Account = x.Account, .Job = x.Job, .TaxCode = x.TaxCode}).ToArray()}
+        End If
+
+        oMyobQuote.Number = _Invoice.Number
+        oMyobQuote.Date = _Invoice.Date
+        oMyobQuote.Customer = _Invoice.Customer
+        oMyobQuote.Terms = New QuoteTerms With {.PaymentIsDue = _Invoice.Terms.PaymentIsDue, .BalanceDueDate = _Invoice.Terms.BalanceDueDate, _
+                                                .DiscountForEarlyPayment = _Invoice.Terms.DiscountForEarlyPayment}
+        oMyobQuote.Freight = _Invoice.Freight
+        oMyobQuote.FreightTaxCode = _Invoice.FreightTaxCode
+        oMyobQuote.IsTaxInclusive = _Invoice.IsTaxInclusive
+        oMyobQuote.DeliveryStatus = _Invoice.InvoiceDeliveryStatus
+        Return oMyobQuote
+    End Function
+
+    ''' <summary>
+    ''' Reads the mapped values of a row and of its parent rows, keyed by MYOB field name: text marked
+    ''' Truncate is cut to the MYOB field's length and an account number becomes an account link. The
+    ''' identifier's value (document number or card id) also goes to sIdentifier.
+    ''' </summary>
+    Private Function ReadMappedValues(ByVal oRow As DataRow, ByVal oMappingDatasource As MappingDatasource, ByVal oMyobRepository As MyobNetRepository, _
+                                      ByRef sIdentifier As String) As Dictionary(Of String, Object)
+        Dim oValues As New Dictionary(Of String, Object)
+        Dim oHash As Hashtable = BuildRowHeirarchyHash(oRow, oMappingDatasource)
+        Dim iLength As Integer
+
+        For Each oFieldMapping As FieldMapping In oMappingDatasource.FieldMappingList
+            Dim oValue As Object = RetrieveMappingValue(oRow, oFieldMapping, oHash)
+            If IsDBNull(oValue) Then oValue = Nothing
+
+            If oFieldMapping.IsTruncate AndAlso TypeOf oValue Is String AndAlso MyobFieldLengths.TryGetValue(oFieldMapping.MyobFieldName, iLength) Then
+                oValue = CStr(oValue).Substring(0, Math.Min(CStr(oValue).Length, iLength))
+            End If
+            If oFieldMapping.IsIdentifier Then sIdentifier = oValue
+            If oFieldMapping.IsMyobAccountNumber Then
+                oValue = If(String.IsNullOrEmpty(oValue), Nothing, oMyobRepository.GetAccountLink(oValue))
+            End If
+
+            oValues(oFieldMapping.MyobFieldName) = oValue
+        Next
+
+        Return oValues
+    End Function
+
+    ' A mapped value, or Nothing when the mapping has no such MYOB field.
+    Private Shared Function MappedValue(ByVal oValues As Dictionary(Of String, Object), ByVal sMyobFieldName As String) As Object
+        Dim oValue As Object = Nothing
+        oValues.TryGetValue(sMyobFieldName, oValue)
+        Return oValue
+    End Function
+
+#End Region
+
 #Region "Progress Updated Event"
     ''' <summary>
     ''' Signature of the ProgressUpdated event. It reports a percentage and a message.
