@@ -18,10 +18,9 @@ Public Class PSAInvoiceValidator
         CheckJob(row, row.JobNumber, repository)
     End Sub
 
-    ''' <summary>The invoice's customer card, and its job when it has one.</summary>
+    ''' <summary>The invoice's customer card (the job is checked on its lines, where MYOB keeps it).</summary>
     Public Sub TransactionValidation(row As PSAInvoice.TransactionRow, repository As IRepository, isAddMYOBCustomerCards As Boolean)
         CheckCard(row, row.CustomerID, AddressOf repository.ExistsCustomer, isAddMYOBCustomerCards, "V110", "Customer")
-        CheckJob(row, row.JobNumber, repository)
     End Sub
 
     Public Sub CustomerValidation(row As PSAInvoice.CustomerRow, repository As IRepository, isAddMYOBCustomerCards As Boolean)

@@ -137,7 +137,7 @@ Public Class ValidatorTests
     <Theory>
     <InlineData("Invoice", "CustomerID=C1;JobNumber=J1", False, "")>
     <InlineData("Invoice", "CustomerID=", True, "V109")>
-    <InlineData("Invoice", "CustomerID=C9;JobNumber=J9", False, "V110~~V108")>
+    <InlineData("Invoice", "CustomerID=C9;JobNumber=J9", False, "V110")>
     <InlineData("Invoice", "CustomerID=C9", True, "")>
     <InlineData("Customer", "CustomerID=C9", False, "V110")>
     <InlineData("Customer", "CustomerID=C9", True, "")>
