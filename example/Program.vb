@@ -42,8 +42,11 @@ Module Program
                 Case "import"
                     Dim c = Profile(args, 3)
                     Dim companyFile = Helper.RetrieveCompanyFile(c)
+                    Dim libraryFile = Helper.RetrieveLibraryFile(c, companyFile)
+                    ' The host hands MyobImport the key service of a cloud file, built once the tokens are renewed.
+                    If c.UsingCloud Then companyFile.OAuthKeyService = New VelriRen.MyobLiveIntegration.MYOBLive.Helpers.OAuthKeyService(companyFile)
                     Dim invoices = New MyobImport(c).RetrieveInvoices(Date.Parse(args(1), Invariant), Date.Parse(args(2), Invariant),
-                                                                     companyFile, Helper.RetrieveLibraryFile(c, companyFile))
+                                                                     companyFile, libraryFile)
                     Console.WriteLine("{0} invoice(s) paid or credited:", invoices._Invoice.Count)
                     For Each row In invoices._Invoice
                         Console.WriteLine("  {0,-9} {1,-14} dated {2:yyyy-MM-dd} paid {3,7:0.00} credit {4,7:0.00} to apply {5,7:0.00} outstanding {6,7:0.00} last payment {7:yyyy-MM-dd}",
