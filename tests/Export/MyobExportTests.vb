@@ -1,16 +1,20 @@
 Imports System.Net
+Imports System.Reflection
 Imports System.Runtime.CompilerServices
+Imports System.Text.Json.Nodes
 Imports System.Xml
 Imports Cyvorix.Framework.LicenseValidator
 Imports VelriRen.MyobLiveIntegration.BLL
 Imports Configuration = VelriRen.MyobLiveIntegration.BLL.Configuration
 Imports VelriRen.MyobLiveIntegration.CW
+Imports VelriRen.MyobLiveIntegration.MYOBLive
 Imports VelriRenPsa
 
 Namespace Export
 
     ' ExportToMyob as the host runs it: a profile, the shipped mapping, a batch from the PSA stand-in
-    ' and a MYOB library. The licence is always refused, so the export must stop before MYOB.
+    ' and a MYOB library. The licence is always refused, so the export must stop before MYOB; what it
+    ' does behind the licence is run step by step.
     <Collection("Environment")>
     Public Class MyobExportTests
         Implements IDisposable
@@ -78,6 +82,70 @@ Namespace Export
             Assert.Equal({"0:", "0:"}, _progress)
 
             Assert.Equal(before, LibraryFiles())
+        End Sub
+
+        ' The steps ExportToMyob runs once the licence is valid, in its order and with its arguments (the
+        ' members are private), into a fresh library: the export's records as "key" or "key: error", and
+        ' what landed as "resource number-or-id (lines)".
+        Private Function ExportBehindLicence(batch As Batch, exclusions As ExportExclusions, invoiceOption As Enums.InvoiceExportOptions,
+                                             purchaseOption As Enums.PurchaseExportOptions, Optional customers As String = Nothing) As (Records As String(), Landed As String())
+            Using library As New MyobTestLibrary()
+                If customers IsNot Nothing Then library.Write("Contact.Customer", customers)
+                _configuration.AccountRightLiveCompanyFileId = library.FileId.ToString()
+                _configuration.SelectedCompanyID = library.FileId.ToString()
+                _configuration.MyobLivePassword = "secret"
+                Dim companyFile = Helper.RetrieveCompanyFile(_configuration)
+                Dim repository As New MyobNetRepository(New MyobNetConnectionService().GetConnectionProperties(companyFile, Helper.RetrieveLibraryFile(_configuration, companyFile), Nothing))
+                Dim export As New MyobExport(_configuration)
+                Dim run = Function(name As String, args As Object()) GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, args)
+                Dim queue As New MyobExportQueue
+                run("PrepareInventory", {batch, exclusions, purchaseOption, run("GetMyobPurchaseStatus", Nothing), queue, repository})
+                run("PrepareExpenses", {batch, exclusions, Enums.ExpenseExportOptions.ServicePurchases, run("GetMyobExpenseStatus", Nothing), queue, repository})
+                run("PrepareInvoices", {batch, exclusions, invoiceOption, run("GetMyobSaleStatus", Nothing), queue, repository})
+                Dim result As ExportResult = repository.ExportQueue(queue)
+
+                Dim landed = IO.Directory.GetFiles(IO.Path.Combine(library.Folder, library.FileId.ToString()), "*.*.json").Order().SelectMany(
+                    Function(f) JsonNode.Parse(IO.File.ReadAllText(f)).AsArray().Select(Function(r) String.Format("{0} {1}{2}", IO.Path.GetFileNameWithoutExtension(f),
+                        If(r("Number"), r("DisplayID")), If(r("Lines") Is Nothing, "", " (" & r("Lines").AsArray().Count & ")"))))
+                Return (result.Records.Select(Function(r) r.Item.Key & If(r.Success, "", ": " & r.ErrorMessage)).ToArray(), landed.ToArray())
+            End Using
+        End Function
+
+        <Fact>
+        Public Sub BehindTheLicenceTheBatchIsQueuedAndExportedAsTheProfileSays()
+            Dim batch = New WebRequestEngine(Helper.GetWebRequestSettingsFromConfiguration(_configuration)).GetCreateBatch(#3/31/2024#, "Other", "B1", True, True, True, "").Batch
+
+            ' Invoices, expenses as bills, purchases as orders; every card and item may be added. An
+            ' invalid invoice (as validation marks it) is left out with its customer.
+            _configuration.ExportSalesAS = "I" : _configuration.ExportServicePurchaseExpensesAs = "B" : _configuration.ExportPurchasesAS = "O"
+            batch.InvoiceDataset.Transaction(1).IsValid = False
+            Dim first = ExportBehindLicence(batch, New ExportExclusions, Enums.InvoiceExportOptions.ItemSales, Enums.PurchaseExportOptions.ItemPurchases)
+            Assert.Equal({"OFFICESUPPLIES01", "LAPTOP", "PO-200001", "E7", "EXP-1", "BLUESKYHOLDINGS01", "CONS", "LIC", "INV-10001"}, first.Records)
+            Assert.Equal({"Contact.Customer BLUESKYHOLDINGS01", "Contact.Supplier OFFICESUPPLIES01", "Contact.Supplier E7", "Inventory.Item LAPTOP",
+                          "Inventory.Item CONS", "Inventory.Item LIC", "Purchase.Bill.Service EXP-1 (1)", "Purchase.Order.Item PO-200001 (1)",
+                          "Sale.Invoice.Item INV-10001 (3)"}, first.Landed)
+
+            ' Sales as orders, expenses as orders (MYOB has no purchase quote), purchases as bills; items
+            ' may not be added, so none is queued; an excluded invoice is left out.
+            batch.InvoiceDataset.Transaction(1).IsValid = True
+            _configuration.ExportSalesAS = "O" : _configuration.ExportServicePurchaseExpensesAs = "Q" : _configuration.ExportPurchasesAS = "B"
+            _configuration.IsAddMYOBItemCard = False
+            Dim exclusions As New ExportExclusions
+            exclusions.InvoiceNumbers.Add("INV-10002")
+            Dim second = ExportBehindLicence(batch, exclusions, Enums.InvoiceExportOptions.ItemSales, Enums.PurchaseExportOptions.ItemPurchases)
+            Assert.Equal({"OFFICESUPPLIES01", "PO-200001", "E7", "EXP-1", "BLUESKYHOLDINGS01", "INV-10001"}, second.Records)
+            Assert.Equal({"Contact.Customer BLUESKYHOLDINGS01", "Contact.Supplier OFFICESUPPLIES01", "Contact.Supplier E7", "Purchase.Bill.Item PO-200001 (1)",
+                          "Purchase.Order.Service EXP-1 (1)", "Sale.Order.Item INV-10001 (3)"}, second.Landed)
+
+            ' Service sales as quotes, service purchases as bills, no expense status; supplier cards may
+            ' not be added, and a customer MYOB has is not updated.
+            _configuration.ExportSalesAS = "Q" : _configuration.ExportServicePurchaseExpensesAs = "" : _configuration.ExportPurchasesAS = "B"
+            _configuration.IsAddMYOBSupplierCards = False
+            Dim third = ExportBehindLicence(batch, New ExportExclusions, Enums.InvoiceExportOptions.ServiceSales, Enums.PurchaseExportOptions.ServicePurchases,
+                                            "[{'DisplayID':'BLUESKYHOLDINGS01','CompanyName':'Blue Sky'}]")
+            Assert.Equal({"PO-200001", "INV-10001", "C2", "INV-10002"}, third.Records)
+            Assert.Equal({"Contact.Customer BLUESKYHOLDINGS01", "Contact.Customer C2", "Purchase.Bill.Service PO-200001 (1)",
+                          "Sale.Quote.Service INV-10001 (3)", "Sale.Quote.Service INV-10002 (1)"}, third.Landed)
         End Sub
 
         <Fact>
