@@ -91,11 +91,7 @@ Namespace Export
                                              purchaseOption As Enums.PurchaseExportOptions, Optional customers As String = Nothing) As (Records As String(), Landed As String())
             Using library As New MyobTestLibrary()
                 If customers IsNot Nothing Then library.Write("Contact.Customer", customers)
-                _configuration.AccountRightLiveCompanyFileId = library.FileId.ToString()
-                _configuration.SelectedCompanyID = library.FileId.ToString()
-                _configuration.MyobLivePassword = "secret"
-                Dim companyFile = Helper.RetrieveCompanyFile(_configuration)
-                Dim repository As New MyobNetRepository(New MyobNetConnectionService().GetConnectionProperties(companyFile, Helper.RetrieveLibraryFile(_configuration, companyFile), Nothing))
+                Dim repository = library.Repository()
                 Dim export As New MyobExport(_configuration)
                 Dim run = Function(name As String, args As Object()) GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, args)
                 Dim queue As New MyobExportQueue
