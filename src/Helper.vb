@@ -151,6 +151,7 @@ Public Class Helper
             oMyobMapping.MyobTableName = oNode.Attributes("MyobTableName").Value
 
             For Each oNodeDS As XmlNode In oNode.ChildNodes
+                If oNodeDS.Name.Equals("#comment") Then Continue For
                 Dim oMappingDataSource As New MappingDatasource
                 ' Name, PSADatasetName and LowTableName are required on each data source, and Name
                 ' must match a DatasourceNameEnum member.
@@ -559,9 +560,8 @@ Public Class Helper
             oDoc.Save(GetConfigurationFileName)
         End If
 
-        ' The profile name goes into a single-quoted XPath literal. The first Config with that
-        ' Name is used.
-        Dim configNode As XmlNode = multiConfigNode.SelectSingleNode(String.Format(".//Config[@Name='{0}']", configname))
+        ' The first Config with that Name is used.
+        Dim configNode As XmlNode = SelectConfigNode(multiConfigNode, configname)
         If configNode Is Nothing Then
 
             'create config 
@@ -577,7 +577,7 @@ Public Class Helper
         End If
 
         ' add to multiconfig
-        configNode = multiConfigNode.SelectSingleNode(String.Format(".//Config[@Name='{0}']", configname))
+        configNode = SelectConfigNode(multiConfigNode, configname)
         ' The node is selected again so that both a found profile and a just-created one go
         ' through the same path. The file is written after each step.
         AddConfigurationToNode(oConfiguration, oDoc, configNode)
@@ -593,7 +593,7 @@ Public Class Helper
 
         Dim multiConfigNode, configNode As XmlNode
         multiConfigNode = oDoc.SelectSingleNode(".//MultiConfig")
-        configNode = multiConfigNode.SelectSingleNode(String.Format(".//Config[@Name='{0}']", configname))
+        configNode = SelectConfigNode(multiConfigNode, configname)
         ' The named profile must exist. RemoveChild removes only that Config element, and the
         ' default profile cannot be removed here.
         multiConfigNode.RemoveChild(configNode)
@@ -626,8 +626,13 @@ Public Class Helper
             Return confignames
 
         Catch ex As Exception
-
+            Return New List(Of String)
         End Try
+    End Function
+
+    ''finds the first Config node under parentNode whose Name is configname, compared as text rather than put into the XPath
+    Private Shared Function SelectConfigNode(ByVal parentNode As XmlNode, ByVal configname As String) As XmlNode
+        Return parentNode.SelectNodes(".//Config").Cast(Of XmlNode)().FirstOrDefault(Function(n) String.Equals(n.Attributes("Name")?.Value, configname))
     End Function
 
     ''saves the config
@@ -731,7 +736,7 @@ Public Class Helper
                 node = myConfigurationFile.SelectSingleNode(".//appSettings")
             Else
                 Dim mynode As XmlNode = myConfigurationFile.SelectSingleNode(".//MultiConfig")
-                node = mynode.SelectSingleNode(String.Format(".//Config[@Name='{0}']", configname))
+                node = SelectConfigNode(mynode, configname)
             End If
 
             oConfiguration.ConfigName = RetrieveElement(node, "ConfigName", False)
@@ -1332,9 +1337,9 @@ Public Class Helper
         Dim IsIncludeInvoice As Boolean = True
         Dim IsIncludeExpense As Boolean = True
         Dim IsIncludeInventory As Boolean = True
-        ' The batch id uses a 12-hour "hh" format, for example 14:05:09 gives "020509" in the time
+        ' The batch id uses a 24-hour "HH" format, for example 14:05:09 gives "140509" in the time
         ' part. It is set on shared state before the test request.
-        Constants.VelriRenWebRequestParameter.GLBatchID = DateTime.Now.ToString("yyyyMMddhhmmss")  ''must be set this way, otherwise WriteXMLData crashes
+        Constants.VelriRenWebRequestParameter.GLBatchID = DateTime.Now.ToString("yyyyMMddHHmmss")  ''must be set this way, otherwise WriteXMLData crashes
         Dim webRequestResult = cwIntegration.TestConnection(Today, "")
 
         If (webRequestResult.IsError) Then

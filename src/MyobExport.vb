@@ -191,10 +191,10 @@ Public Class MyobExport
         Dim oMyobTerms As New MYOB.AccountRight.SDK.Contracts.Version2.Sale.OrderTerms
         ' With payment terms enabled and no configured term list, only due, balance-due-date,
         ' discount and late-charge values are copied, and DiscountDate is forced to 0. With a term
-        ' list, every term field is copied when the invoice has terms. With payment terms
-        ' disabled, an empty terms object is sent.
+        ' list, every term field is copied. Either way terms are copied only when the invoice has
+        ' them. With payment terms disabled, an empty terms object is sent.
         If Helper.Configuration.IsUsePaymentTerm Then
-            If (Helper.Configuration.PaymentTermLists.Count = 0) Then
+            If (Helper.Configuration.PaymentTermLists.Count = 0) AndAlso Not _Invoice.Terms Is Nothing Then
                 oMyobTerms.PaymentIsDue = _Invoice.Terms.PaymentIsDue
                 oMyobTerms.DiscountDate = 0
                 oMyobTerms.BalanceDueDate = _Invoice.Terms.BalanceDueDate
@@ -330,7 +330,7 @@ Public Class MyobExport
         ' Same payment-term rules as for sale orders, but purchase terms copy no late-payment
         ' charge or finance charge.
         If Helper.Configuration.IsUsePaymentTerm Then
-            If (Helper.Configuration.PaymentTermLists.Count = 0) Then
+            If (Helper.Configuration.PaymentTermLists.Count = 0) AndAlso Not _Bill.Terms Is Nothing Then
                 oMyobTerms.PaymentIsDue = _Bill.Terms.PaymentIsDue
                 oMyobTerms.DiscountDate = 0
                 oMyobTerms.BalanceDueDate = _Bill.Terms.BalanceDueDate
@@ -1317,8 +1317,8 @@ Public Class MyobExport
         oMyobQuote.Number = _Invoice.Number
         oMyobQuote.Date = _Invoice.Date
         oMyobQuote.Customer = _Invoice.Customer
-        oMyobQuote.Terms = New QuoteTerms With {.PaymentIsDue = _Invoice.Terms.PaymentIsDue, .BalanceDueDate = _Invoice.Terms.BalanceDueDate, _
-                                                .DiscountForEarlyPayment = _Invoice.Terms.DiscountForEarlyPayment}
+        oMyobQuote.Terms = If(_Invoice.Terms Is Nothing, New QuoteTerms, New QuoteTerms With {.PaymentIsDue = _Invoice.Terms.PaymentIsDue, .BalanceDueDate = _Invoice.Terms.BalanceDueDate, _
+                                                .DiscountForEarlyPayment = _Invoice.Terms.DiscountForEarlyPayment})
         oMyobQuote.Freight = _Invoice.Freight
         oMyobQuote.FreightTaxCode = _Invoice.FreightTaxCode
         oMyobQuote.IsTaxInclusive = _Invoice.IsTaxInclusive

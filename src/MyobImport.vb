@@ -227,7 +227,7 @@ Public Class MyobImport
                             row(0).Item("LastPaymentDate") = CreditInvoices.LastPaymentDate
                         End If
 
-                        row(0).Item("Credit") = sline.AmountApplied
+                        row(0).Item("Credit") = row(0).Item("Credit") + sline.AmountApplied
                         row(0).Item("TotalToApply") = totalprev
                         ' Commits every pending change in the table. From here on all rows,
                         ' including those added above, report RowState Unchanged.

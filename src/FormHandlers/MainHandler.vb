@@ -88,9 +88,9 @@ Public Class MainHandler
 
         WebRequestEngine.LoggerCore.Info("Retrieve Data starts.")
         WebRequestEngine.LoggerCore.Info("GetCreateBatch starts.")
-        ' The batch ID is stored in a shared constant that GetCreateBatch also receives. The "hh"
-        ' format is a 12-hour clock with no AM/PM marker.
-        Constants.VelriRenWebRequestParameter.GLBatchID = Date.Now().ToString("yyyyMMddhhmmss")
+        ' The batch ID is stored in a shared constant that GetCreateBatch also receives. The "HH"
+        ' format is a 24-hour clock, so runs twelve hours apart get different ids.
+        Constants.VelriRenWebRequestParameter.GLBatchID = Date.Now().ToString("yyyyMMddHHmmss")
         Dim oBatchWebRequestResult = WebRequestEngine.GetCreateBatch(ThruDate, "Other", Constants.VelriRenWebRequestParameter.GLBatchID, IncludeInvoices, IncludeExpenses, IncludeInventory, "")
         batch = oBatchWebRequestResult.Batch
         WebRequestEngine.LoggerCore.Info("GetCreateBatch Finish.")

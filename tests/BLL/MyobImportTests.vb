@@ -24,20 +24,20 @@ Namespace BLL
         <Fact>
         Public Sub RetrieveInvoices_RowsForInvoicesPaidOrCreditedInTheRange()
             ' A paid twice (its order line aside) and credited before its last payment; B last paid after
-            ' the range; C paid, then credited after its last payment; D only credited.
+            ' the range; C paid, then credited twice after its last payment; D only credited.
             Library.Write("Sale.Invoice.Item", "[" & String.Join(",", Invoice(A, "A1", 70, "2026-01-20"), Invoice(B, "B1", 0, "2026-02-03"),
                                                                     Invoice(C, "C1", 0, "2026-01-10"), Invoice(D, "D1", 90, Nothing)) & "]")
             Library.Write("Sale.CustomerPayment", "[{'Date':'2026-01-12T00:00:00','Lines':[" & String.Join(",", Line("Invoice", A, 100), Line("Invoice", C, 40), Line("Order", A, 999)) & "]}," &
                           "{'Date':'2026-01-20T00:00:00','Lines':[" & Line("Invoice", A, 50) & "," & Line("Invoice", B, 30) & "]}]")
             Library.Write("Sale.CreditSettlement", "[{'Date':'2026-01-05T00:00:00','Lines':[" & Credit(A, 5) & "]}," &
-                          "{'Date':'2026-01-25T00:00:00','Lines':[" & Credit(C, 10) & "," & Credit(D, 90) & "]}]")
+                          "{'Date':'2026-01-25T00:00:00','Lines':[" & Credit(C, 10) & "," & Credit(D, 90) & "," & Credit(C, 3) & "]}]")
             Dim profile = Settings()
             Dim companyFile = Helper.RetrieveCompanyFile(profile)
             Dim import As New MyobImport(profile)
 
             Dim rows = import.RetrieveInvoices(#1/1/2026#, #1/31/2026#, companyFile, Helper.RetrieveLibraryFile(profile, companyFile))._Invoice
             ' Number, paid, credit, to apply, last payment; then lines, freight (ex, inc), tax, outstanding, company.
-            Assert.Equal({"A1 150 5 155 2026-01-20 200 0 5 20 70 Acme", "C1 40 10 50 2026-01-25 200 0 5 20 0 Acme", "D1 0 90 90 2026-01-25 200 0 5 20 90 Acme"},
+            Assert.Equal({"A1 150 5 155 2026-01-20 200 0 5 20 70 Acme", "C1 40 13 53 2026-01-25 200 0 5 20 0 Acme", "D1 0 90 90 2026-01-25 200 0 5 20 90 Acme"},
                          rows.Select(Function(r) String.Format("{0} {1:0.##} {2:0.##} {3:0.##} {4:yyyy-MM-dd} {5:0.##} {6:0.##} {7:0.##} {8:0.##} {9:0.##} {10}",
                              r("InvoiceNumber"), r("TotalPaid"), r("Credit"), r("TotalToApply"), r("LastPaymentDate"), r("TotalLines"),
                              r("TaxExclusiveFreight"), r("TaxInclusiveFreight"), r("TotalTax"), r("Outstanding"), r("Company"))))

@@ -145,6 +145,17 @@ Namespace Export
         End Sub
 
         <Fact>
+        Public Sub DocumentsWithoutTermsConvertWithEmptyTerms()
+            ' Payment terms in use, no term list: an invoice or bill with no terms still converts.
+            _configuration.IsUsePaymentTerm = True
+            Dim export As New MyobExport(_configuration)
+            Dim convert = Function(name As String, document As Object) GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, {document})
+            Assert.Equal(0, convert("ConvertInvoiceToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ServiceInvoice With {.Lines = {}}).Terms.BalanceDueDate)
+            Assert.Equal(0, convert("ConvertInvoiceToQuote", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ItemInvoice With {.Lines = {}}).Terms.BalanceDueDate)
+            Assert.Equal(0, convert("ConvertBillToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Purchase.ServiceBill With {.Lines = {}}).Terms.BalanceDueDate)
+        End Sub
+
+        <Fact>
         Public Sub BatchAndExclusionsAreRequired()
             Assert.Equal("oBatch", Assert.Throws(Of ArgumentNullException)(Sub() Export(Nothing, New ExportExclusions)).ParamName)
             Assert.Equal("oExclusions", Assert.Throws(Of ArgumentNullException)(Sub() Export(New Batch, Nothing)).ParamName)
