@@ -84,6 +84,11 @@ Namespace Export
             Assert.Equal(before, LibraryFiles())
         End Sub
 
+        ' Calls a private member of the export by name.
+        Private Shared Function CallPrivate(export As MyobExport, name As String, ParamArray args As Object()) As Object
+            Return GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, args)
+        End Function
+
         ' The steps ExportToMyob runs once the licence is valid, in its order and with its arguments (the
         ' members are private), into a fresh library: the export's records as "key" or "key: error", and
         ' what landed as "resource number-or-id (lines)".
@@ -93,11 +98,10 @@ Namespace Export
                 If customers IsNot Nothing Then library.Write("Contact.Customer", customers)
                 Dim repository = library.Repository()
                 Dim export As New MyobExport(_configuration)
-                Dim run = Function(name As String, args As Object()) GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, args)
                 Dim queue As New MyobExportQueue
-                run("PrepareInventory", {batch, exclusions, purchaseOption, run("GetMyobPurchaseStatus", Nothing), queue, repository})
-                run("PrepareExpenses", {batch, exclusions, Enums.ExpenseExportOptions.ServicePurchases, run("GetMyobExpenseStatus", Nothing), queue, repository})
-                run("PrepareInvoices", {batch, exclusions, invoiceOption, run("GetMyobSaleStatus", Nothing), queue, repository})
+                CallPrivate(export, "PrepareInventory", batch, exclusions, purchaseOption, CallPrivate(export, "GetMyobPurchaseStatus"), queue, repository)
+                CallPrivate(export, "PrepareExpenses", batch, exclusions, Enums.ExpenseExportOptions.ServicePurchases, CallPrivate(export, "GetMyobExpenseStatus"), queue, repository)
+                CallPrivate(export, "PrepareInvoices", batch, exclusions, invoiceOption, CallPrivate(export, "GetMyobSaleStatus"), queue, repository)
                 Dim result As ExportResult = repository.ExportQueue(queue)
 
                 Dim landed = IO.Directory.GetFiles(IO.Path.Combine(library.Folder, library.FileId.ToString()), "*.*.json").Order().SelectMany(
@@ -149,10 +153,9 @@ Namespace Export
             ' Payment terms in use, no term list: an invoice or bill with no terms still converts.
             _configuration.IsUsePaymentTerm = True
             Dim export As New MyobExport(_configuration)
-            Dim convert = Function(name As String, document As Object) GetType(MyobExport).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(export, {document})
-            Assert.Equal(0, convert("ConvertInvoiceToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ServiceInvoice With {.Lines = {}}).Terms.BalanceDueDate)
-            Assert.Equal(0, convert("ConvertInvoiceToQuote", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ItemInvoice With {.Lines = {}}).Terms.BalanceDueDate)
-            Assert.Equal(0, convert("ConvertBillToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Purchase.ServiceBill With {.Lines = {}}).Terms.BalanceDueDate)
+            Assert.Equal(0, CallPrivate(export, "ConvertInvoiceToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ServiceInvoice With {.Lines = {}}).Terms.BalanceDueDate)
+            Assert.Equal(0, CallPrivate(export, "ConvertInvoiceToQuote", New MYOB.AccountRight.SDK.Contracts.Version2.Sale.ItemInvoice With {.Lines = {}}).Terms.BalanceDueDate)
+            Assert.Equal(0, CallPrivate(export, "ConvertBillToOrder", New MYOB.AccountRight.SDK.Contracts.Version2.Purchase.ServiceBill With {.Lines = {}}).Terms.BalanceDueDate)
         End Sub
 
         <Fact>
