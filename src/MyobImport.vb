@@ -63,45 +63,45 @@ Public Class MyobImport
 
         Dim result As New Invoice
         Dim myobService As New MyobNetConnectionService
-        Dim ConnectionPropertis As Entities.MyobNetConnectionProperties
+        Dim connectionProperties As Entities.MyobNetConnectionProperties
 
         ' Only cloud company files pass the OAuth key service. Local files pass Nothing.
         If (companyFile.UsingCloud) Then
-            ConnectionPropertis = myobService.GetConnectionProperties(companyFile, selectedLibraryFile, companyFile.OAuthKeyService)
+            connectionProperties = myobService.GetConnectionProperties(companyFile, selectedLibraryFile, companyFile.OAuthKeyService)
         Else
-            ConnectionPropertis = myobService.GetConnectionProperties(companyFile, selectedLibraryFile, Nothing)
+            connectionProperties = myobService.GetConnectionProperties(companyFile, selectedLibraryFile, Nothing)
         End If
 
-        Dim repository As New MyobNetRepository(ConnectionPropertis)
+        Dim repository As New MyobNetRepository(connectionProperties)
 
         Dim log As log4net.ILog
         ' This method logs to this named logger, not to the Logger property.
         log = log4net.LogManager.GetLogger("VelriRen.MyobIntegration.Core")
 
-        Dim SaleCustomerPaymentLine = repository.LoadMyobCustomerPaymentLines(DateFrom, DateTo)
+        Dim customerPaymentLines = repository.LoadMyobCustomerPaymentLines(DateFrom, DateTo)
 
-        log.Info("Total Payments fetched " + SaleCustomerPaymentLine.Count.ToString)
+        log.Info("Total Payments fetched " + customerPaymentLines.Count.ToString)
         ' Counts only lines applied to invoices, and produces one entry per UID with the
         ' summed AmountApplied. For example, lines of 100 and 50 give totalpaid 150. The query
         ' is deferred, so each Count, Select and For Each evaluates it again.
-        Dim grp = SaleCustomerPaymentLine.Where(Function(c) c.Type = CustomerPaymentLineType.Invoice).GroupBy(Function(c) c.UID,
+        Dim grp = customerPaymentLines.Where(Function(c) c.Type = CustomerPaymentLineType.Invoice).GroupBy(Function(c) c.UID,
                                                                                        Function(UID, a) New With {UID, .totalpaid = a.Sum(Function(c) c.AmountApplied)}).
                         Select(Function(a) New With {a.UID, a.totalpaid})
         log.Info(" Grouped Payments count  " + grp.Count.ToString())
-        ' Index of the next row to fill. Rows(cadd) addresses the row just added only while
+        ' Index of the next row to fill. Rows(rowIndex) addresses the row just added only while
         ' this method is the sole writer to a table that started empty.
-        Dim cadd As Integer = 0
+        Dim rowIndex As Integer = 0
         Dim saleIds As List(Of Guid) = grp.Select(Function(i) i.UID).ToList()
-        Dim Invoiceservice As List(Of Global.MYOB.AccountRight.SDK.Contracts.Version2.Sale.Invoice) = repository.LoadMYOBSalesInvoice(saleIds.Distinct().ToList())
-        log.Info("Total PayInvoices fetched " + Invoiceservice.Count.ToString)
+        Dim myobInvoices As List(Of Global.MYOB.AccountRight.SDK.Contracts.Version2.Sale.Invoice) = repository.LoadMYOBSalesInvoice(saleIds.Distinct().ToList())
+        log.Info("Total PayInvoices fetched " + myobInvoices.Count.ToString)
 
-        log.Info(String.Join(",", Invoiceservice.Select(Function(i) i.Number.ToString()).ToArray()))
+        log.Info(String.Join(",", myobInvoices.Select(Function(i) i.Number.ToString()).ToArray()))
 
         'AddinvoiceRows. 
         For Each oPaymentLine In grp
             ' Nothing when the invoice load did not return this UID. The else branch below
             ' logs it.
-            Dim invoice = Invoiceservice.Where(Function(x) x.UID = oPaymentLine.UID).FirstOrDefault()
+            Dim invoice = myobInvoices.Where(Function(x) x.UID = oPaymentLine.UID).FirstOrDefault()
             ' Keeps an invoice only when its LastPaymentDate falls within DateFrom to DateTo
             ' inclusive. An invoice with a payment line in range but a later last payment is
             ' logged and skipped. The ?. operator covers invoices that were not loaded.
@@ -111,27 +111,27 @@ Public Class MyobImport
 
                     result._Invoice.Rows.Add()
 
-                    result._Invoice.Rows(cadd).Item("SaleID") = invoice.UID
+                    result._Invoice.Rows(rowIndex).Item("SaleID") = invoice.UID
 
-                    result._Invoice.Rows(cadd).Item("InvoiceNumber") = invoice.Number
-                    result._Invoice.Rows(cadd).Item("Date") = invoice.Date
+                    result._Invoice.Rows(rowIndex).Item("InvoiceNumber") = invoice.Number
+                    result._Invoice.Rows(rowIndex).Item("Date") = invoice.Date
                     ' Tax-exclusive total, for example 110 - 10 = 100. Freight always goes to
                     ' TaxInclusiveFreight, and TaxExclusiveFreight is always 0.
-                    result._Invoice.Rows(cadd).Item("TotalLines") = invoice.TotalAmount - invoice.TotalTax
-                    result._Invoice.Rows(cadd).Item("TaxExclusiveFreight") = 0
-                    result._Invoice.Rows(cadd).Item("TaxInclusiveFreight") = invoice.Freight
-                    result._Invoice.Rows(cadd).Item("TotalTax") = invoice.TotalTax
-                    result._Invoice.Rows(cadd).Item("TotalPaid") = oPaymentLine.totalpaid
-                    result._Invoice.Rows(cadd).Item("Outstanding") = invoice.BalanceDueAmount
-                    result._Invoice.Rows(cadd).Item("Company") = invoice.Customer.Name
-                    result._Invoice.Rows(cadd).Item("LastPaymentDate") = invoice.LastPaymentDate
+                    result._Invoice.Rows(rowIndex).Item("TotalLines") = invoice.TotalAmount - invoice.TotalTax
+                    result._Invoice.Rows(rowIndex).Item("TaxExclusiveFreight") = 0
+                    result._Invoice.Rows(rowIndex).Item("TaxInclusiveFreight") = invoice.Freight
+                    result._Invoice.Rows(rowIndex).Item("TotalTax") = invoice.TotalTax
+                    result._Invoice.Rows(rowIndex).Item("TotalPaid") = oPaymentLine.totalpaid
+                    result._Invoice.Rows(rowIndex).Item("Outstanding") = invoice.BalanceDueAmount
+                    result._Invoice.Rows(rowIndex).Item("Company") = invoice.Customer.Name
+                    result._Invoice.Rows(rowIndex).Item("LastPaymentDate") = invoice.LastPaymentDate
                     ' Starts equal to TotalPaid. The credit settlements below add to it for
                     ' the same invoice.
-                    result._Invoice.Rows(cadd).Item("TotalToApply") = oPaymentLine.totalpaid
-                    result._Invoice.Rows(cadd).Item("ErrorMessage") = String.Empty
-                    result._Invoice.Rows(cadd).Item("IsValid") = True
-                    result._Invoice.Rows(cadd).Item("Credit") = 0
-                    cadd = cadd + 1
+                    result._Invoice.Rows(rowIndex).Item("TotalToApply") = oPaymentLine.totalpaid
+                    result._Invoice.Rows(rowIndex).Item("ErrorMessage") = String.Empty
+                    result._Invoice.Rows(rowIndex).Item("IsValid") = True
+                    result._Invoice.Rows(rowIndex).Item("Credit") = 0
+                    rowIndex = rowIndex + 1
 
                 Else
                     log.Info("Invoice Excluded (based on UID)- SalesID  (result._Invoice.Any(Function(x) x.SaleID.Equals(invoiceId))) = Invoice Number : " + invoice.Number)
@@ -146,85 +146,85 @@ Public Class MyobImport
             End If
         Next
 
-        Dim CreditSettlv2List As List(Of CreditSettlement) = repository.LoadMYOBCreditSettlement(DateFrom, DateTo)
+        Dim creditSettlements As List(Of CreditSettlement) = repository.LoadMYOBCreditSettlement(DateFrom, DateTo)
 
-        log.Info("Total Credits fetched " + CreditSettlv2List.Count.ToString)
+        log.Info("Total Credits fetched " + creditSettlements.Count.ToString)
 
         ' The list is reused, so it is cleared first. The second load then fetches only
         ' invoices referenced by credit settlement lines, and Distinct removes repeats across
         ' lines.
         saleIds.Clear()
-        For Each CreditCettle In CreditSettlv2List
-            For Each sline In CreditCettle.Lines
+        For Each settlement In creditSettlements
+            For Each sline In settlement.Lines
                 saleIds.Add(sline.Sale.UID)
             Next
         Next
 
         log.Info(" CdInvcIdCnt_  " + saleIds.Count.ToString)
 
-        Invoiceservice = repository.LoadMYOBSalesInvoice(saleIds.Distinct().ToList())
-        log.Info("Total CreditInvoices fetched " + Invoiceservice.Count.ToString)
+        myobInvoices = repository.LoadMYOBSalesInvoice(saleIds.Distinct().ToList())
+        log.Info("Total CreditInvoices fetched " + myobInvoices.Count.ToString)
 
-        log.Info(String.Join(",", Invoiceservice.Select(Function(i) i.Number.ToString()).ToArray()))
+        log.Info(String.Join(",", myobInvoices.Select(Function(i) i.Number.ToString()).ToArray()))
 
         Dim totalprev As Double = 0
         Dim creditcnt As Integer = 0
-        For Each creditCettle In CreditSettlv2List
-            For Each sline In creditCettle.Lines
+        For Each settlement In creditSettlements
+            For Each sline In settlement.Lines
 
                 ' Reset for each settlement line, so no amount carries over between lines.
                 totalprev = 0
 
-                Dim id1 As Guid = sline.Sale.UID
+                Dim saleId As Guid = sline.Sale.UID
 
                 ' Settlement lines whose invoice did not load are skipped without a log entry.
-                Dim CreditInvoices = Invoiceservice.Where(Function(invoice) invoice.UID.Equals(id1)).FirstOrDefault()
+                Dim creditInvoice = myobInvoices.Where(Function(invoice) invoice.UID.Equals(saleId)).FirstOrDefault()
 
-                If (CreditInvoices IsNot Nothing) Then
+                If (creditInvoice IsNot Nothing) Then
                     ' An invoice with no row yet, whether unpaid in the range or excluded
                     ' above, gets a row driven only by this credit. TotalPaid is 0, and both
                     ' Credit and TotalToApply hold the applied amount.
-                    If (Not result._Invoice.Any(Function(x) x.SaleID.Equals(id1))) Then
+                    If (Not result._Invoice.Any(Function(x) x.SaleID.Equals(saleId))) Then
 
                         'RESULT
                         result._Invoice.Rows.Add()
 
-                        result._Invoice.Rows(cadd).Item("SaleID") = CreditInvoices.UID
-                        result._Invoice.Rows(cadd).Item("InvoiceNumber") = CreditInvoices.Number
-                        result._Invoice.Rows(cadd).Item("Date") = CreditInvoices.Date
-                        result._Invoice.Rows(cadd).Item("TotalLines") = CreditInvoices.TotalAmount - CreditInvoices.TotalTax
-                        result._Invoice.Rows(cadd).Item("TaxExclusiveFreight") = 0
-                        result._Invoice.Rows(cadd).Item("TaxInclusiveFreight") = CreditInvoices.Freight
-                        result._Invoice.Rows(cadd).Item("TotalTax") = CreditInvoices.TotalTax
-                        result._Invoice.Rows(cadd).Item("TotalPaid") = 0
-                        result._Invoice.Rows(cadd).Item("Outstanding") = CreditInvoices.BalanceDueAmount
-                        result._Invoice.Rows(cadd).Item("Company") = CreditInvoices.Customer.Name
-                        result._Invoice.Rows(cadd).Item("TotalToApply") = sline.AmountApplied
-                        result._Invoice.Rows(cadd).Item("LastPaymentDate") = creditCettle.Date
-                        result._Invoice.Rows(cadd).Item("ErrorMessage") = String.Empty
-                        result._Invoice.Rows(cadd).Item("IsValid") = True
-                        result._Invoice.Rows(cadd).Item("Credit") = sline.AmountApplied
-                        cadd = cadd + 1
+                        result._Invoice.Rows(rowIndex).Item("SaleID") = creditInvoice.UID
+                        result._Invoice.Rows(rowIndex).Item("InvoiceNumber") = creditInvoice.Number
+                        result._Invoice.Rows(rowIndex).Item("Date") = creditInvoice.Date
+                        result._Invoice.Rows(rowIndex).Item("TotalLines") = creditInvoice.TotalAmount - creditInvoice.TotalTax
+                        result._Invoice.Rows(rowIndex).Item("TaxExclusiveFreight") = 0
+                        result._Invoice.Rows(rowIndex).Item("TaxInclusiveFreight") = creditInvoice.Freight
+                        result._Invoice.Rows(rowIndex).Item("TotalTax") = creditInvoice.TotalTax
+                        result._Invoice.Rows(rowIndex).Item("TotalPaid") = 0
+                        result._Invoice.Rows(rowIndex).Item("Outstanding") = creditInvoice.BalanceDueAmount
+                        result._Invoice.Rows(rowIndex).Item("Company") = creditInvoice.Customer.Name
+                        result._Invoice.Rows(rowIndex).Item("TotalToApply") = sline.AmountApplied
+                        result._Invoice.Rows(rowIndex).Item("LastPaymentDate") = settlement.Date
+                        result._Invoice.Rows(rowIndex).Item("ErrorMessage") = String.Empty
+                        result._Invoice.Rows(rowIndex).Item("IsValid") = True
+                        result._Invoice.Rows(rowIndex).Item("Credit") = sline.AmountApplied
+                        rowIndex = rowIndex + 1
 
                     Else
                         creditcnt = creditcnt + 1
 
                         'Credit 
-                        totalprev = (From r As Invoice.InvoiceRow In result._Invoice.Where(Function(r) r.SaleID.Equals(id1)) Select CType(r.TotalToApply, Double)).FirstOrDefault()
+                        totalprev = (From r As Invoice.InvoiceRow In result._Invoice.Where(Function(r) r.SaleID.Equals(saleId)) Select CType(r.TotalToApply, Double)).FirstOrDefault()
                         totalprev = totalprev + sline.AmountApplied
 
                         ' row(0) always exists here, because the Any check above found a row
                         ' with this SaleID.
-                        Dim row As DataRow() = result._Invoice.Select(String.Format("SaleID = '{0}'", CreditInvoices.UID))
+                        Dim row As DataRow() = result._Invoice.Select(String.Format("SaleID = '{0}'", creditInvoice.UID))
 
                         ' Keeps the later of the settlement date and the invoice's own
                         ' LastPaymentDate, or the settlement date when the invoice has none.
                         ' The value compared is the invoice's date, not the row's current
                         ' value.
-                        If (CreditInvoices.LastPaymentDate Is Nothing OrElse (creditCettle.Date >= CreditInvoices.LastPaymentDate)) Then
-                            row(0).Item("LastPaymentDate") = creditCettle.Date
+                        If (creditInvoice.LastPaymentDate Is Nothing OrElse (settlement.Date >= creditInvoice.LastPaymentDate)) Then
+                            row(0).Item("LastPaymentDate") = settlement.Date
                         Else
-                            row(0).Item("LastPaymentDate") = CreditInvoices.LastPaymentDate
+                            row(0).Item("LastPaymentDate") = creditInvoice.LastPaymentDate
                         End If
 
                         row(0).Item("Credit") = row(0).Item("Credit") + sline.AmountApplied
