@@ -150,11 +150,7 @@ Public Class MyobExport
         ' above.
         AddHandler oMyobRepository.ExportProgressUpdated, AddressOf ExportProgressEventHandler
 
-        Dim oExportResult As MYOBLive.ExportResult
-        oExportResult = Nothing
-        oExportResult = oMyobRepository.ExportQueue(oMyobExportQueue)
-
-        Return oExportResult
+        Return oMyobRepository.ExportQueue(oMyobExportQueue)
     End Function
 
     ''' <summary>
@@ -1004,11 +1000,11 @@ Public Class MyobExport
 
         ' The mapping's table must be one of the rows in the hierarchy hash, which holds the
         ' starting row and all of its ancestors. Otherwise this throws InvalidOperationException.
-        If Not (oTableStructureHash.ContainsKey(CType(oFieldMapping.PSATableName, Object))) Then
+        If Not (oTableStructureHash.ContainsKey(oFieldMapping.PSATableName)) Then
             Throw New InvalidOperationException(String.Format("Cannot find source with table name '{0}' in oTableStructureHash.", oFieldMapping.PSATableName))
         End If
 
-        Dim oSource As DataRow = CType(oTableStructureHash(CType(oFieldMapping.PSATableName, Object)), DataRow)
+        Dim oSource As DataRow = CType(oTableStructureHash(oFieldMapping.PSATableName), DataRow)
 
         ' DataRow's indexer throws when the field name is not a column of that table. A database
         ' null comes back as DBNull.Value, not Nothing.
@@ -1021,18 +1017,16 @@ Public Class MyobExport
     ''' Builds a hash keyed by table name that holds the given row and every parent row reachable
     ''' through the datasource's relation list.
     ''' </summary>
-    Private Function BuildRowHeirarchyHash(ByVal oLowestLevelRow As DataRow, ByVal oMappingDatasource As MappingDatasource) As Hashtable
-        Dim oHash As Hashtable
-
-        oHash = New Hashtable()
-        FillHeirarchyHash(oLowestLevelRow, oMappingDatasource.PSARelationList, oHash)
+    Private Function BuildRowHierarchyHash(ByVal oLowestLevelRow As DataRow, ByVal oMappingDatasource As MappingDatasource) As Hashtable
+        Dim oHash As New Hashtable()
+        FillHierarchyHash(oLowestLevelRow, oMappingDatasource.PSARelationList, oHash)
 
         Return oHash
     End Function
 
-    '   Given a child row, uses the irrelation list to populate the hash with all parent rows 
+    '   Given a child row, uses the relation list to populate the hash with all parent rows 
     'all the way up
-    Private Sub FillHeirarchyHash(ByVal oChildRow As DataRow, ByVal oRelationList As PSARelationList, ByRef oHashToAddTo As Hashtable)
+    Private Sub FillHierarchyHash(ByVal oChildRow As DataRow, ByVal oRelationList As PSARelationList, ByRef oHashToAddTo As Hashtable)
         If IsNothing(oChildRow) Then
             Throw New ArgumentNullException("oChildRow")
         End If
@@ -1047,7 +1041,7 @@ Public Class MyobExport
 
         ' Hashtable.Add throws on a duplicate key. If the relation list leads to the same table
         ' twice, for example two paths to one parent table, the build fails here.
-        oHashToAddTo.Add(CType(oChildRow.Table.TableName, Object), oChildRow)
+        oHashToAddTo.Add(oChildRow.Table.TableName, oChildRow)
 
         Dim oRelationsWithChild As List(Of PSARelation)
 
@@ -1058,7 +1052,7 @@ Public Class MyobExport
             ' Each relation must yield a parent row. A missing parent passes Nothing to the
             ' recursive call, which then throws ArgumentNullException.
             oParentRow = oChildRow.GetParentRow(oRelation.RelationName)
-            FillHeirarchyHash(oParentRow, oRelationList, oHashToAddTo)
+            FillHierarchyHash(oParentRow, oRelationList, oHashToAddTo)
         Next
     End Sub
 
@@ -1334,7 +1328,7 @@ Public Class MyobExport
     Private Function ReadMappedValues(ByVal oRow As DataRow, ByVal oMappingDatasource As MappingDatasource, ByVal oMyobRepository As MyobNetRepository, _
                                       ByRef sIdentifier As String) As Dictionary(Of String, Object)
         Dim oValues As New Dictionary(Of String, Object)
-        Dim oHash As Hashtable = BuildRowHeirarchyHash(oRow, oMappingDatasource)
+        Dim oHash As Hashtable = BuildRowHierarchyHash(oRow, oMappingDatasource)
         Dim iLength As Integer
 
         For Each oFieldMapping As FieldMapping In oMappingDatasource.FieldMappingList
