@@ -105,14 +105,13 @@ Public Class MainHandler
     ''' after the third are ignored.
     ''' </summary>
     Private Sub BuildErrors(ByVal ID As String, ByVal ErrorMessage As String)
-        Dim sEM As String = ErrorMessage
-        Dim sEMList As String()
-        Dim smList As String()
-        sEMList = sEM.Split(New String() {"~~"}, StringSplitOptions.RemoveEmptyEntries)
-        For Each sM As String In sEMList
-            smList = sM.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)
-            If smList.Length > 2 Then
-                _ImportExceptions.Add(New ErrorHandler(ID, smList(0), smList(1), smList(2), "Validation", Nothing))
+        Dim sEntries As String()
+        Dim sParts As String()
+        sEntries = ErrorMessage.Split(New String() {"~~"}, StringSplitOptions.RemoveEmptyEntries)
+        For Each sEntry As String In sEntries
+            sParts = sEntry.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)
+            If sParts.Length > 2 Then
+                _ImportExceptions.Add(New ErrorHandler(ID, sParts(0), sParts(1), sParts(2), "Validation", Nothing))
             End If
         Next
     End Sub
@@ -178,7 +177,7 @@ Public Class MainHandler
                 Dim headerinvoicenumber As String = oHead.DocumentNumber
                 ' The number is also matched in its zero-padded form, so "123" matches "00000123".
                 ' Numbers of eight or more characters are left unchanged.
-                Dim invoicenumber As String = headerinvoicenumber.ToString.PadLeft(8, CChar("0"))
+                Dim invoicenumber As String = headerinvoicenumber.PadLeft(8, "0"c)
 
                 ' salesInvoiceList is only loaded under the same InvoiceLookup check, so it is not
                 ' Nothing here.
