@@ -487,8 +487,8 @@ Public Class Helper
         UpdateElement(oNode, oDoc, "IsIncludeExpense", oConfiguration.IsIncludeExpense.ToString, False)
         UpdateElement(oNode, oDoc, "IsIncludeInventory", oConfiguration.IsIncludeInventory.ToString, False)
 
-        ' A fixed "yyyy-MM-dd" pattern such as "2-digit year" style "YYYY-07-04" makes the stored
-        ' text independent of the current culture. LoadConfiguration reads it back with
+        ' A fixed "yyyy-MM-dd" pattern, for example "2024-07-04", makes the stored text
+        ' independent of the current culture. LoadConfiguration reads it back with
         ' Convert.ToDateTime.
         UpdateElement(oNode, oDoc, "InvoiceUpdateDateTo", oConfiguration.InvoiceUpdateDateTo.ToString("yyyy-MM-dd"), False)
         If String.IsNullOrEmpty(oConfiguration.PurchaseOrderDateOption) Then oConfiguration.PurchaseOrderDateOption = "podate"
@@ -1383,8 +1383,8 @@ Public Class Helper
         Dim paymentTermList As New ArrayList
         Dim paymentTerm As String = String.Empty
         Dim Counter As Int32 = 1
-        Dim myfileX As New System.IO.FileInfo(GetConfigurationFileName)
-        If myfileX.Exists Then
+        Dim myFile As New System.IO.FileInfo(GetConfigurationFileName)
+        If myFile.Exists Then
             Dim cfgDoc As New XmlDocument
             cfgDoc.Load(GetConfigurationFileName)
             ' Payment terms are always read from appSettings in the file named after the entry
@@ -1459,9 +1459,9 @@ Public Class Helper
         ''' <summary>
         ''' The string stored here is the single-letter status code for each enum member below.
         ''' </summary>
-        Public Sub New(stringRepresetation As String)
+        Public Sub New(stringRepresentation As String)
 
-            Me._AsString = stringRepresetation
+            Me._AsString = stringRepresentation
         End Sub
 
         Public ReadOnly Property StringRepresentation() As String
