@@ -16,9 +16,8 @@ Public Class Helper
     ''Gets the WebRequestSettings object from Configuration.
     ''We need to use "1" instead of CwCompaniesID for PtPass parameter.
     Public Shared Function GetWebRequestSettingsFromConfiguration(ByVal oConfiguration As Configuration) As WebRequestSettings
-        Dim myWebRequest As New WebRequestSettings(oConfiguration.VelriRenUserName, oConfiguration.VelriRenPassword, oConfiguration.VelriRenSite, _
-                                                   oConfiguration.VelriRenCompanyID, "1", oConfiguration.VelriRenPublicAPIKey, oConfiguration.VelriRenPrivateAPIKey, oConfiguration.VelriRenAPIVersion)
-        Return myWebRequest
+        Return New WebRequestSettings(oConfiguration.VelriRenUserName, oConfiguration.VelriRenPassword, oConfiguration.VelriRenSite, _
+                                      oConfiguration.VelriRenCompanyID, "1", oConfiguration.VelriRenPublicAPIKey, oConfiguration.VelriRenPrivateAPIKey, oConfiguration.VelriRenAPIVersion)
     End Function
 
     ''Gets the WebRequestSettings object from Configuration.
@@ -31,8 +30,7 @@ Public Class Helper
                                                                   ByVal VelriRenPublicAPIKey As String, _
                                                                   ByVal VelriRenPrivateAPIKey As String, _
                                                                   ByVal VelriRenAPIVersion As String) As WebRequestSettings
-        Dim myWebRequest As New WebRequestSettings(VelriRenUserName, VelriRenPassword, VelriRenSite, VelriRenCompanyID, "1", VelriRenPublicAPIKey, VelriRenPrivateAPIKey, VelriRenAPIVersion)
-        Return myWebRequest
+        Return New WebRequestSettings(VelriRenUserName, VelriRenPassword, VelriRenSite, VelriRenCompanyID, "1", VelriRenPublicAPIKey, VelriRenPrivateAPIKey, VelriRenAPIVersion)
     End Function
 
 
@@ -1073,7 +1071,7 @@ Public Class Helper
     Public Shared Function RetrieveLibraryFile(oConfiguration As Configuration, companyFile As MyobCompanyFile) As MYOB.AccountRight.SDK.Contracts.CompanyFile
         Dim myobNetLibraryLoader As New MYOBLive.Helpers.MyobNetLibraryLoader
         Dim myobNetConnectionService As New MYOBLive.MyobNetConnectionService
-        Dim companyFileList As New List(Of MYOB.AccountRight.SDK.Contracts.CompanyFile)
+        Dim companyFileList As List(Of MYOB.AccountRight.SDK.Contracts.CompanyFile)
         Dim selectedLibraryFile As New MYOB.AccountRight.SDK.Contracts.CompanyFile
 
         If oConfiguration.UsingCloud Then
@@ -1091,7 +1089,7 @@ Public Class Helper
         If (Not companyFileList Is Nothing) Then
             ' Ids are compared as strings, ignoring case, so a stored upper-case GUID still
             ' matches the SDK's lower-case Guid.ToString form.
-            selectedLibraryFile = companyFileList.Where(Function(x) x.Id.ToString().Equals(oConfiguration.SelectedCompanyID, StringComparison.InvariantCultureIgnoreCase)).Select(Function(x) x).FirstOrDefault()
+            selectedLibraryFile = companyFileList.Where(Function(x) x.Id.ToString().Equals(oConfiguration.SelectedCompanyID, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault()
         End If
 
         Return selectedLibraryFile
@@ -1258,8 +1256,6 @@ Public Class Helper
                 ' thrown.
                 returnVal.ErrorMessage = ex.Message 'Return the error to the caller of this method if a user-friendly message cannot be displayed
 
-            Finally
-
             End Try
 
         End If
@@ -1324,8 +1320,6 @@ Public Class Helper
                                                      ByVal oVelriRenPublicAPIKey As String, _
                                                      ByVal oVelriRenPrivateAPIKey As String, _
                                                      ByVal oVelriRenAPIVersion As String) As String
-        Dim ReturnErrMessage As String = String.Empty
-
         Dim cwIntegration As New WebRequestEngine(GetWebRequestSettingsFromConfiguration(oUserName, oPassword, oSite, oCompanyID, PtPass, _
                                                                                          oVelriRenPublicAPIKey, oVelriRenPrivateAPIKey, oVelriRenAPIVersion))
 
@@ -1334,9 +1328,6 @@ Public Class Helper
 
         cwIntegration.LoggerCore.Info("Test VelriRen Connection Start.")
 
-        Dim IsIncludeInvoice As Boolean = True
-        Dim IsIncludeExpense As Boolean = True
-        Dim IsIncludeInventory As Boolean = True
         ' The batch id uses a 24-hour "HH" format, for example 14:05:09 gives "140509" in the time
         ' part. It is set on shared state before the test request.
         Constants.VelriRenWebRequestParameter.GLBatchID = DateTime.Now.ToString("yyyyMMddHHmmss")  ''must be set this way, otherwise WriteXMLData crashes
@@ -1352,9 +1343,7 @@ Public Class Helper
             cwIntegration.LoggerCore.Info("Test VelriRen Connection finished successfully")
         End If
 
-        ReturnErrMessage = webRequestResult.ErrorMessage
-
-        Return ReturnErrMessage
+        Return webRequestResult.ErrorMessage
 
     End Function
 
